@@ -1,5 +1,4 @@
-' Does a setup's part: sets each /Name=value argument in the installer's Context.Parameters, then
-' calls Install, or Uninstall where /u is given.
+' Does a setup's part: each /Name=value argument becomes a Context parameter; /u uninstalls.
 Imports System.Configuration.Install
 
 Module Setup

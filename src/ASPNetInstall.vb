@@ -62,9 +62,10 @@ Imports System.DirectoryServices
 
             ' Only "yes", in any case, removes the directory. Any other value keeps it.
             If strParam.ToLower() = "yes" Then
-                objRootDir = New DirectoryEntry("IIS:\\localhost\w3svc\1\root")
+                objRootDir = New DirectoryEntry("IIS://localhost/w3svc/1/root")
 
                 objRootDir.Invoke("Delete", "IISWebVirtualDir", "Jumpstart")
+                objRootDir.Dispose()
             End If
         Catch ex As Exception
             'do nothing
@@ -93,7 +94,7 @@ Imports System.DirectoryServices
         Dim objNewDir As DirectoryEntry
 
         Try
-            objRootDir = New DirectoryEntry("IIS:\\localhost\W3SVC\1\Root")
+            objRootDir = New DirectoryEntry("IIS://localhost/W3SVC/1/Root")
 
             objChildren = objRootDir.Children
 
@@ -115,6 +116,8 @@ Imports System.DirectoryServices
 
                 .CommitChanges()
             End With
+            objNewDir.Dispose()
+            objRootDir.Dispose()
         Catch ex As Exception
             ' Every failure here becomes this one message, which ends the install.
             Throw New Exception("An error has been detected with the ASP.NET Developer's Jumpstart Installation. Either IIS does not exist on your machine, or you already have a ""Jumpstart"" virtual directory within your IIS. Please check and if you have a ""Jumpstart"" virtual directory, you will need to delete it prior to continuing with this installation.")
@@ -126,7 +129,7 @@ Imports System.DirectoryServices
         Dim objChildren As DirectoryEntries
         Dim objNewDir As DirectoryEntry
 
-        objRootDir = New DirectoryEntry("IIS:\\localhost\w3svc\1\root\Jumpstart")
+        objRootDir = New DirectoryEntry("IIS://localhost/w3svc/1/root/Jumpstart")
 
         objChildren = objRootDir.Children
 
@@ -145,5 +148,7 @@ Imports System.DirectoryServices
 
             .CommitChanges()
         End With
+        objNewDir.Dispose()
+        objRootDir.Dispose()
     End Sub
 End Class

@@ -1,9 +1,10 @@
-' Stand-in for System.DirectoryServices as it reaches IIS's metabase through IIS: paths, since IIS
+' Stand-in for System.DirectoryServices as it reaches IIS's metabase through IIS:// paths, since IIS
 ' can't run here. The metabase is the XML file that the setting IIS_METABASE names: nested Key
 ' elements, each with its Name, its Class and its properties as attributes.
 Imports System.Xml
 
 Public Class DirectoryEntry
+    Inherits System.ComponentModel.Component
     Private ReadOnly strPath As String
     Private objKey As XmlElement
     Private objParent As XmlElement
@@ -20,13 +21,13 @@ Public Class DirectoryEntry
         objKey.SetAttribute("Class", schemaClassName)
     End Sub
 
-    ' Read when first used: after "IIS:" and the machine name, each part names a key below the last.
+    ' Read when first used: after "IIS://" and the machine name, each part names a key below the last.
     Private Function Key() As XmlElement
         If objKey Is Nothing Then
             Dim objDoc As New XmlDocument()
             objDoc.Load(Environment.GetEnvironmentVariable("IIS_METABASE"))
             Dim objFound As XmlElement = objDoc.DocumentElement
-            For Each strName As String In strPath.Split("\"c, "/"c).Where(Function(s) s <> "").Skip(2)
+            For Each strName As String In strPath.Substring(strPath.IndexOf("/", "IIS://".Length) + 1).Split("/"c)
                 objFound = Child(objFound, strName)
                 If objFound Is Nothing Then Throw New ArgumentException("No such key: " & strPath)
             Next
