@@ -98,7 +98,7 @@ Imports System.DirectoryServices
 
             objChildren = objRootDir.Children
 
-            objNewDir = objChildren.Add("Jumpstart", objRootDir.SchemaClassName.ToString())
+            objNewDir = objChildren.Add("Jumpstart", objRootDir.SchemaClassName)
 
             ' The new entry is committed before its properties are set and AppCreate is
             ' invoked on it.
@@ -134,7 +134,7 @@ Imports System.DirectoryServices
         objChildren = objRootDir.Children
 
         ' The child takes the schema class of its parent, so it is the same kind of entry.
-        objNewDir = objChildren.Add(strName, objRootDir.SchemaClassName.ToString())
+        objNewDir = objChildren.Add(strName, objRootDir.SchemaClassName)
 
         objNewDir.CommitChanges()
 
